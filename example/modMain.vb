@@ -18,7 +18,7 @@ Module modMain
                 Case "decrypt"
                     'Nothing when the text can't be decrypted: clsAESV2 has shown its message box
                     strResult = aes.Decrypt(args(3))
-                    If strResult IsNot Nothing Then Console.WriteLine(strResult.TrimEnd(ChrW(0)))
+                    If strResult IsNot Nothing Then Console.WriteLine(strResult)
                 Case Else
                     Console.WriteLine(strUsage)
             End Select

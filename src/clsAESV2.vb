@@ -102,7 +102,7 @@ Public Class clsAESV2
         Dim j As Integer = 0
 
         Try
-            algInput = System.Text.Encoding.ASCII.GetBytes(input)
+            algInput = System.Text.Encoding.UTF8.GetBytes(input)
             algOutput = Encrypt(algInput)
             output = Convert.ToBase64String(algOutput)
         Catch ex As Exception
@@ -167,7 +167,7 @@ Public Class clsAESV2
         Try
             algInput = Convert.FromBase64String(input)
             algOutput = Decrypt(algInput)
-            output = System.Text.Encoding.ASCII.GetString(algOutput)
+            output = System.Text.Encoding.UTF8.GetString(algOutput).TrimEnd(ChrW(0))
         Catch ex As Exception
             Dim bb As MsgBoxResult = MsgBox(ECRI1, MsgBoxStyle.Information, APPTITLE)
         End Try

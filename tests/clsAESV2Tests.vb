@@ -39,13 +39,14 @@ Public Class clsAESV2Tests
         Assert.Equal(New clsAESV2(clsAESV2.KeySize.Bits256, longKey).Encrypt(plain), New clsAESV2(clsAESV2.KeySize.Bits256, longPassword).Encrypt(plain))
     End Sub
 
-    'text goes out as the Base64 of the bytes form and comes back with its NUL padding
+    'text goes out as the Base64 of the bytes form and comes back whole, without its NUL padding
     <Fact>
-    Public Sub EncryptString_IsBase64_AndDecryptsToPaddedText()
+    Public Sub EncryptString_IsBase64_AndDecryptsBack()
         Dim aes As New clsAESV2(clsAESV2.KeySize.Bits256, "my pass")
         Dim cipher As String = aes.Encrypt("Hello")
         Assert.Equal(Convert.ToBase64String(aes.Encrypt(System.Text.Encoding.ASCII.GetBytes("Hello"))), cipher)
-        Assert.Equal("Hello" & New String(ChrW(0), 11), aes.Decrypt(cipher))
+        Assert.Equal("Hello", aes.Decrypt(cipher))
+        Assert.Equal("Grüße aus Köln", aes.Decrypt(aes.Encrypt("Grüße aus Köln")))
     End Sub
 
     Private Shared Function Counting(ByVal first As Integer, ByVal count As Integer) As Byte()
