@@ -98,8 +98,6 @@ Public Class clsAESV2
         Dim algInput As Byte()
         Dim algOutput As Byte()
         Dim output As String = ""
-        Dim i As Integer = 0
-        Dim j As Integer = 0
 
         Try
             algInput = System.Text.Encoding.UTF8.GetBytes(input)
@@ -115,11 +113,9 @@ Public Class clsAESV2
     Public Function Encrypt(ByVal input As Byte()) As Byte()
 
         Dim i As Integer = 0
-        Dim inputLen As Integer = input.Length
         Dim cipherIn(AESBlocksize - 1) As Byte
-        Dim cipherOut(AESBlocksize - 1) As Byte
         Dim ecbIn() As Byte
-        Dim ecbOut(0) As Byte
+        Dim ecbOut() As Byte
         Dim roundedLen As Integer = 0
 
         Try
@@ -161,15 +157,13 @@ Public Class clsAESV2
         Dim algInput As Byte()
         Dim algOutput As Byte()
         Dim output As String
-        Dim i As Integer = 0
-        Dim j As Integer = 0
 
         Try
             algInput = Convert.FromBase64String(input)
             algOutput = Decrypt(algInput)
             output = System.Text.Encoding.UTF8.GetString(algOutput).TrimEnd(ChrW(0))
         Catch ex As Exception
-            Dim bb As MsgBoxResult = MsgBox(ECRI1, MsgBoxStyle.Information, APPTITLE)
+            MsgBox(ECRI1, MsgBoxStyle.Information, APPTITLE)
         End Try
 
         Return output
@@ -181,21 +175,18 @@ Public Class clsAESV2
         Dim i As Integer = 0
         Dim inputLen As Integer = input.Length
         Dim cipherIn(AESBlocksize - 1) As Byte
-        Dim cipherOut(AESBlocksize - 1) As Byte
-        Dim ecbIn(input.Length - 1) As Byte
-        Dim ecbOut() As Byte
-        Dim roundedLen As Integer = 0
+        Dim ecbOut(input.Length - 1) As Byte
 
         Try
             For i = 0 To inputLen - AESBlocksize Step AESBlocksize
                 Array.Copy(input, i, cipherIn, 0, AESBlocksize)
-                Array.Copy(InvCipher(cipherIn), 0, ecbIn, i, AESBlocksize)
+                Array.Copy(InvCipher(cipherIn), 0, ecbOut, i, AESBlocksize)
             Next
         Catch ex As Exception
             Throw
         End Try
 
-        Return ecbIn
+        Return ecbOut
 
     End Function
 
