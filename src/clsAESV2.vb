@@ -6,7 +6,7 @@ Public Class clsAESV2
     Private Nk As Integer
     Private Nb As Integer
     Private Nr As Integer
-    Private w() As Byte
+    Private Key() As Byte
     Private SubstitutionTable As Byte(,)
     Private InverseSubstitutionTable As Byte(,)
     Private Rcon As Byte(,)
@@ -31,35 +31,35 @@ Public Class clsAESV2
     End Sub
 
     'Structure AES
-    Private Sub Init(ByVal size As KeySize, ByVal KeyBytes2 As Byte())
+    Private Sub Init(ByVal size As KeySize, ByVal keyBytes As Byte())
 
         Dim i As Integer = 0
-        Dim dblKeyLength As Integer = 0
-        Dim dblBytesDifference As Integer = 0
-        Dim bytIndicator As Byte = 1
+        Dim intKeyLength As Integer = 0
+        Dim intKeyBytesLength As Integer = 0
+        Dim bytFill As Byte = 1
 
         Try
             'nk = (KeySize/32)
             Call SelectMode(size)
-            ReDim w(Nk * 4 - 1)
+            ReDim Key(Nk * 4 - 1)
 
-            If w.Length = KeyBytes2.Length Then
+            If Key.Length = keyBytes.Length Then
                 'no length difference, just do a basic arraycopy
-                KeyBytes2.CopyTo(w, 0)
+                keyBytes.CopyTo(Key, 0)
             Else
                 'lengths are different
                 'copy what we can of the array
-                dblKeyLength = w.Length
-                dblBytesDifference = KeyBytes2.Length
+                intKeyLength = Key.Length
+                intKeyBytesLength = keyBytes.Length
 
-                For i = 0 To dblKeyLength - 1
-                    If i < dblBytesDifference Then
-                        w(i) = KeyBytes2(i)
+                For i = 0 To intKeyLength - 1
+                    If i < intKeyBytesLength Then
+                        Key(i) = keyBytes(i)
                     Else
                         'populate the rest with an continuing non random number
                         'otherwise we have to do a lot more calculations
-                        bytIndicator += 1
-                        w(i) = bytIndicator
+                        bytFill += 1
+                        Key(i) = bytFill
                     End If
                 Next i
             End If
@@ -898,10 +898,10 @@ Public Class clsAESV2
         W2D = New Byte(Nb * (Nr + 1) - 1, 3) {}
         'populate the first Nk words with the cipher key
         For i = 0 To Nk - 1
-            W2D(i, 0) = w(4 * i)
-            W2D(i, 1) = w(4 * i + 1)
-            W2D(i, 2) = w(4 * i + 2)
-            W2D(i, 3) = w(4 * i + 3)
+            W2D(i, 0) = Key(4 * i)
+            W2D(i, 1) = Key(4 * i + 1)
+            W2D(i, 2) = Key(4 * i + 2)
+            W2D(i, 3) = Key(4 * i + 3)
         Next i
         temp = New Byte(3) {}
         For j = Nk To Nb * (Nr + 1) - 1
