@@ -197,7 +197,7 @@ Public Class clsAESV2
         'The state is a 4 x Nb array of bytes.
 
 
-        Dim output(15) As Byte
+        Dim output(AESBlocksize - 1) As Byte
         Dim i As Integer
         Dim j As Integer
         Dim Round As Integer
@@ -238,7 +238,7 @@ Public Class clsAESV2
 
     Private Function InvCipher(ByVal input As Byte()) As Byte()
 
-        Dim output(15) As Byte
+        Dim output(AESBlocksize - 1) As Byte
         Dim i As Integer
         Dim j As Integer
         Dim Round As Integer
@@ -911,10 +911,10 @@ Public Class clsAESV2
             temp(3) = W2D(j - 1, 3)
             If j Mod Nk = 0 Then
                 temp = SubWord(RotWord(temp))
-                temp(0) = temp(0) Xor Rcon((CInt(j / Nk)), 0)
-                temp(1) = temp(1) Xor Rcon((CInt(j / Nk)), 1)
-                temp(2) = temp(2) Xor Rcon((CInt(j / Nk)), 2)
-                temp(3) = temp(3) Xor Rcon((CInt(j / Nk)), 3)
+                temp(0) = temp(0) Xor Rcon(CInt(j / Nk), 0)
+                temp(1) = temp(1) Xor Rcon(CInt(j / Nk), 1)
+                temp(2) = temp(2) Xor Rcon(CInt(j / Nk), 2)
+                temp(3) = temp(3) Xor Rcon(CInt(j / Nk), 3)
             ElseIf Nk > 6 AndAlso j Mod Nk = 4 Then
                 temp = SubWord(temp)
             End If
@@ -1016,7 +1016,7 @@ Public Class clsAESV2
 
     Private Shared Function xtime(ByVal x As Byte) As Byte
         If x < &H80 Then
-            Return CType((x << 1), Byte)
+            Return x << 1
         Else
             'the 5 low bits of 1B (00011011)
             Return CType(((x << 1) Xor &H1B), Byte)
